@@ -54,6 +54,12 @@ Module GenerujDokumenty_RO
 
         MyApp_Par_Dodatkowe.AddNew("Czy napisywać dane Odbiorcy z Optimy informacją z pliku <Tak/Nie>", "Nie", "Dane odbiorcy", 6, {"Tak", "Nie"})
 
+        MyApp_Par_Dodatkowe.AddNew("klucz API", "", "API ERLI")
+        MyApp_Par_Dodatkowe.AddNew("Adres API", "https://erli.pl/svc/shop-api/", "API ERLI")
+        MyApp_Par_Dodatkowe.AddNew("Firmy Optimy (oddzielone ;)", "DEMO", "Optima")
+        MyApp_Par_Dodatkowe.AddNew("Operator Optimy", "ADMIN", "Optima")
+        MyApp_Par_Dodatkowe.AddNew("Hasło operatora Optimy", "", "Optima")
+
 
     End Sub
 
@@ -286,7 +292,7 @@ Module GenerujDokumenty_RO
                                     'brak kontrahenta - zakładam.
                                     Form_Status_Dodaj_Opis("#P     dodaję kontrahenta: " & Dokument.Platnik.Nip & " " & Dokument.Platnik.Nazwa1)
                                     TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Resources.Dodaj_Knt_24x24, "dodaję kontrahenta: " & Dokument.Platnik.Nip & vbNewLine & Dokument.Platnik.Nazwa1)
-                                    Zalozony_Knt = JK_OPT_Dodaj_KNT(JK_Module_Optima.JK_OPT_Login, JK_Module_Optima.JK_OPT_Sesja, Dokument.Platnik, False, True)
+                                    Zalozony_Knt = JK_OPT_Dodaj_KNTQQQ(JK_Module_Optima.JK_OPT_Login, JK_Module_Optima.JK_OPT_Sesja, Dokument.Platnik, False, True)
                                     ' Export and the OSS flag are copied from the newly
                                     ' created contractor, so the VAT treatment follows what
                                     ' was stored for it.

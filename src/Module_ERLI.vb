@@ -39,6 +39,7 @@ Module Module_ERLI
 
 
     Private _Token As String = ""
+    Private _Adres_API As String = ""
 
     Sub Importuj_Dane()
 
@@ -48,6 +49,7 @@ Module Module_ERLI
         ' The API key from the registry is kept module-wide because every request below sends it
         ' as the bearer token.
         _Token = (Rejestr_Odczytaj("klucz API", False)).ToString.Trim
+        _Adres_API = (Rejestr_Odczytaj("Adres API", False)).ToString.Trim
         Dim _domyslna_forma_platnosci As String = (Rejestr_Odczytaj("Domyślna forma płatności", False)).ToString.Trim
         ' Only the registry value "TAK" (any case, trimmed) forces the default payment method for
         ' every order.
@@ -110,7 +112,7 @@ Module Module_ERLI
 
         Dim _document As Xml.XmlDocument = Newtonsoft.Json.JsonConvert.DeserializeXmlNode(_dokumenty, "root")
 
-        _Dokumenty_HA = Nothing
+        _Dokumenty_HA = New Dokumenty_HA_Class
 
 
         ' The outer loop walks the single document element. The inner loop walks its children, one
@@ -333,7 +335,7 @@ Module Module_ERLI
 
             Using Client As New WebClientExtended
                 Client._Token = _Token
-                _data = Client.DownloadString("https://erli.pl/svc/shop-api/me")
+                _data = Client.DownloadString(_Adres_API & "me")
                 Return _data
             End Using
 
@@ -350,7 +352,7 @@ Module Module_ERLI
     ''' </summary>
     Public Function Get_orders_search(data_od As Date, data_do As Date, _Ile_Dokumentow As Integer) As String
         Try
-            Dim myReq As HttpWebRequest = DirectCast(HttpWebRequest.Create("https://erli.pl/svc/shop-api/orders/_search"), HttpWebRequest)
+            Dim myReq As HttpWebRequest = DirectCast(HttpWebRequest.Create(_Adres_API & "orders/_search"), HttpWebRequest)
             myReq.UserAgent = "SuperShop v8.8 (marketplace-plugin v1.2)"
             myReq.Accept = "application/json"
             myReq.ContentType = "application/json"
@@ -400,7 +402,7 @@ Module Module_ERLI
             ServicePointManager.Expect100Continue = True
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-            Dim myReq As HttpWebRequest = DirectCast(HttpWebRequest.Create("https://erli.pl/svc/shop-api/dokument/" & _documentId), HttpWebRequest)
+            Dim myReq As HttpWebRequest = DirectCast(HttpWebRequest.Create(_Adres_API & "dokument/" & _documentId), HttpWebRequest)
             myReq.Method = "Get"
             myReq.Accept = "application/json, text/json, application/xml, text/xml"
             myReq.Headers.Add("Authorization", "Bearer " + _Token)
@@ -431,7 +433,7 @@ Module Module_ERLI
             ServicePointManager.Expect100Continue = True
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-            Dim myReq As HttpWebRequest = DirectCast(HttpWebRequest.Create("https://erli.pl/svc/shop-api/payments/" & _PaymentId), HttpWebRequest)
+            Dim myReq As HttpWebRequest = DirectCast(HttpWebRequest.Create(_Adres_API & "payments/" & _PaymentId), HttpWebRequest)
             myReq.Method = "Get"
             myReq.Accept = "application/json, text/json, application/xml, text/xml"
             myReq.Headers.Add("Authorization", "Bearer " + _Token)
