@@ -60,7 +60,9 @@ Public Module Module_Form_Status
     End Sub
 
     Public Sub Form_StatusTree_Opis_AddNew(Status As _TN_Status, Tekst As String, Poziom As _TN_Poziom, Rodzic As Integer, Obraz As _TN_Image)
-        Okno().TV_Status.Nodes.Add(Status.ToString & ": " & Tekst).ForeColor = If(Obraz = _TN_Image.SA_OK, Color.Green, Color.Red)
+        Dim Wezel = Okno().TV_Status.Nodes.Add(Tekst)
+        Wezel.Tag = Status
+        Wezel.ForeColor = If(Obraz = _TN_Image.SA_OK, Color.Green, Color.Red)
     End Sub
 
     Public Sub TSL_Status_Ustaw_IkoneTekst(Forma As Form_Pusta, Obraz As Image, Tekst As String, Optional Odswiez As Boolean = False)

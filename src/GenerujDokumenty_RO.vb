@@ -268,7 +268,7 @@ Module GenerujDokumenty_RO
                         ElseIf (Dokument.Platnik.Nip_Kraj & "").Trim = "" And
                                (Dokument.Platnik.Adres.Kraj & "").Trim <> "" Then
                             'gdy na samej górze brak także tego, to sięgam do pełnej nazwy kraju
-                            Dokument.Platnik.Nip_Kraj = JK_NIP.JK_Oddaj_Kraj_ISO((Dokument.Platnik.Adres.Kraj_ISO & "").Trim)
+                            Dokument.Platnik.Nip_Kraj = JK_NIP.JK_Oddaj_Kraj_ISO((Dokument.Platnik.Adres.Kraj & "").Trim)
                         End If
 
 
