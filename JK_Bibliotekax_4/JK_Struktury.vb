@@ -9,7 +9,6 @@ Namespace JK_Struktury
     End Enum
 
     Public Enum RodzajTransakcji_Enum
-        Krajowa_0 = 0
         Eksport_5 = 5
         Import_8 = 8
         Import_uslug_9 = 9

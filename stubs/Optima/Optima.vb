@@ -10,18 +10,16 @@ Imports System.Reflection
 Namespace CDNBase
 
     Public Class ApplicationClass
-        ''' <summary>Opens the company's data source. Throws when it cannot be opened.</summary>
+        ''' <summary>Opens the company's data source (the operator and password are not checked). Throws when it cannot be opened.</summary>
         Public Function Zaloguj(Operator_Optimy As String, Haslo As String, Firma As String) As Logowanie
             Dim Polaczenie As New OdbcConnection("DSN=" & Firma)
             Polaczenie.Open()
-            Return New Logowanie With {.Polaczenie = Polaczenie, .Operator_Optimy = Operator_Optimy, .Firma = Firma}
+            Return New Logowanie With {.Polaczenie = Polaczenie}
         End Function
     End Class
 
     Public Class Logowanie
         Friend Polaczenie As OdbcConnection
-        Public Operator_Optimy As String
-        Public Firma As String
 
         Public Function CreateSession() As Sesja
             Return New Sesja With {.Polaczenie = Polaczenie}
