@@ -4,140 +4,140 @@
 ' The data file is read again for every request, so it can be edited while the server runs.
 Module Program
 
-    Private ReadOnly Utf8 As New UTF8Encoding(False)
+    Private ReadOnly Kodowanie As New UTF8Encoding(False)
 
-    Sub Main(args As String())
-        If args.Length < 2 Then
+    Sub Main(Argumenty As String())
+        If Argumenty.Length < 2 Then
             Console.Error.WriteLine("Usage: ERLI.exe <port> <path to data file>")
             Environment.Exit(2)
         End If
-        Dim dataPath = args(1)
-        Dim prefix = "http://127.0.0.1:" & args(0) & "/svc/shop-api/"
-        Dim listener As New HttpListener()
-        listener.Prefixes.Add(prefix)
-        listener.Start()
-        Console.WriteLine("ERLI stand-in listening on " & prefix)
+        Dim Plik_Danych = Argumenty(1)
+        Dim Prefiks = "http://127.0.0.1:" & Argumenty(0) & "/svc/shop-api/"
+        Dim Nasluch As New HttpListener()
+        Nasluch.Prefixes.Add(Prefiks)
+        Nasluch.Start()
+        Console.WriteLine("ERLI stand-in listening on " & Prefiks)
         Console.Out.Flush()
         Do
-            Dim ctx = listener.GetContext()
+            Dim Kontekst = Nasluch.GetContext()
             Try
-                Handle(ctx, dataPath, prefix)
+                Obsluz(Kontekst, Plik_Danych, Prefiks)
             Catch ex As Exception
                 Try
-                    Reply(ctx, 500, New JObject From {{"error", ex.Message}})
+                    Odpowiedz(Kontekst, 500, New JObject From {{"error", ex.Message}})
                 Catch
                 End Try
             End Try
         Loop
     End Sub
 
-    Private Function ParseJson(text As String) As JToken
+    Private Function Czytaj_Json(Tresc As String) As JToken
         ' DateParseHandling.None keeps date strings exactly as written.
-        Using reader As New JsonTextReader(New StringReader(text))
-            reader.DateParseHandling = DateParseHandling.None
-            Return JToken.ReadFrom(reader)
+        Using Czytnik As New JsonTextReader(New StringReader(Tresc))
+            Czytnik.DateParseHandling = DateParseHandling.None
+            Return JToken.ReadFrom(Czytnik)
         End Using
     End Function
 
-    Private Sub Handle(ctx As HttpListenerContext, dataPath As String, prefix As String)
-        Dim data = ParseJson(File.ReadAllText(dataPath, Encoding.UTF8))
-        Dim req = ctx.Request
-        If req.Headers("Authorization") <> "Bearer " & CStr(data("apiKey")) Then
-            Reply(ctx, 401, New JObject From {{"error", "unauthorized"}})
+    Private Sub Obsluz(Kontekst As HttpListenerContext, Plik_Danych As String, Prefiks As String)
+        Dim Dane = Czytaj_Json(File.ReadAllText(Plik_Danych, Encoding.UTF8))
+        Dim Zadanie = Kontekst.Request
+        If Zadanie.Headers("Authorization") <> "Bearer " & CStr(Dane("apiKey")) Then
+            Odpowiedz(Kontekst, 401, New JObject From {{"error", "unauthorized"}})
             Return
         End If
-        Dim path = req.Url.AbsolutePath.Substring(New Uri(prefix).AbsolutePath.Length).TrimEnd("/"c)
-        Dim method = req.HttpMethod.ToUpperInvariant()
-        If method = "GET" AndAlso path = "me" Then
-            Reply(ctx, 200, data("me"))
-        ElseIf method = "POST" AndAlso path = "orders/_search" Then
-            Dim body As String
-            Using sr As New StreamReader(req.InputStream, Encoding.UTF8)
-                body = sr.ReadToEnd()
+        Dim Sciezka = Zadanie.Url.AbsolutePath.Substring(New Uri(Prefiks).AbsolutePath.Length).TrimEnd("/"c)
+        Dim Metoda = Zadanie.HttpMethod.ToUpperInvariant()
+        If Metoda = "GET" AndAlso Sciezka = "me" Then
+            Odpowiedz(Kontekst, 200, Dane("me"))
+        ElseIf Metoda = "POST" AndAlso Sciezka = "orders/_search" Then
+            Dim Cialo As String
+            Using Strumien As New StreamReader(Zadanie.InputStream, Encoding.UTF8)
+                Cialo = Strumien.ReadToEnd()
             End Using
-            Dim query = If(String.IsNullOrWhiteSpace(body), New JObject(), ParseJson(body))
-            Reply(ctx, 200, Search(CType(data("orders"), JArray), query))
-        ElseIf method = "GET" AndAlso path.StartsWith("payments/") Then
-            Dim id = Uri.UnescapeDataString(path.Substring("payments/".Length))
-            Dim payment = data("payments").FirstOrDefault(Function(p) CStr(p("id")) = id)
-            If payment Is Nothing Then
-                Reply(ctx, 404, New JObject From {{"error", "payment not found"}})
+            Dim Zapytanie = If(String.IsNullOrWhiteSpace(Cialo), New JObject(), Czytaj_Json(Cialo))
+            Odpowiedz(Kontekst, 200, Szukaj(CType(Dane("orders"), JArray), Zapytanie))
+        ElseIf Metoda = "GET" AndAlso Sciezka.StartsWith("payments/") Then
+            Dim Id_Platnosci = Uri.UnescapeDataString(Sciezka.Substring("payments/".Length))
+            Dim Platnosc = Dane("payments").FirstOrDefault(Function(p) CStr(p("id")) = Id_Platnosci)
+            If Platnosc Is Nothing Then
+                Odpowiedz(Kontekst, 404, New JObject From {{"error", "payment not found"}})
             Else
-                Reply(ctx, 200, payment)
+                Odpowiedz(Kontekst, 200, Platnosc)
             End If
         Else
-            Reply(ctx, 404, New JObject From {{"error", "not found"}})
+            Odpowiedz(Kontekst, 404, New JObject From {{"error", "not found"}})
         End If
     End Sub
 
-    Private Function Search(orders As JArray, query As JToken) As JArray
-        Dim result As IEnumerable(Of JToken) = orders
-        Dim conditions = query.SelectToken("filter.value")
-        If conditions IsNot Nothing Then
-            For Each c In conditions
-                Dim cond = c
-                result = result.Where(Function(o) Holds(Compare(Text(o.SelectToken(CStr(cond("field")))), Text(cond("value"))), CStr(cond("operator")))).ToList()
+    Private Function Szukaj(Zamowienia As JArray, Zapytanie As JToken) As JArray
+        Dim Wynik As IEnumerable(Of JToken) = Zamowienia
+        Dim Warunki = Zapytanie.SelectToken("filter.value")
+        If Warunki IsNot Nothing Then
+            For Each c In Warunki
+                Dim Warunek = c
+                Wynik = Wynik.Where(Function(o) Spelnia(Porownaj(Tekst(o.SelectToken(CStr(Warunek("field")))), Tekst(Warunek("value"))), CStr(Warunek("operator")))).ToList()
             Next
         End If
-        Dim sortField = CStr(query.SelectToken("pagination.sortField"))
-        If Not String.IsNullOrEmpty(sortField) Then
-            Dim cmp = Comparer(Of String).Create(AddressOf Compare)
-            If String.Equals(CStr(query.SelectToken("pagination.order")), "DESC", StringComparison.OrdinalIgnoreCase) Then
-                result = result.OrderByDescending(Function(o) Text(o.SelectToken(sortField)), cmp)
+        Dim Pole_Sortowania = CStr(Zapytanie.SelectToken("pagination.sortField"))
+        If Not String.IsNullOrEmpty(Pole_Sortowania) Then
+            Dim Porownywacz = Comparer(Of String).Create(AddressOf Porownaj)
+            If String.Equals(CStr(Zapytanie.SelectToken("pagination.order")), "DESC", StringComparison.OrdinalIgnoreCase) Then
+                Wynik = Wynik.OrderByDescending(Function(o) Tekst(o.SelectToken(Pole_Sortowania)), Porownywacz)
             Else
-                result = result.OrderBy(Function(o) Text(o.SelectToken(sortField)), cmp)
+                Wynik = Wynik.OrderBy(Function(o) Tekst(o.SelectToken(Pole_Sortowania)), Porownywacz)
             End If
         End If
-        Dim limit = query.SelectToken("pagination.limit")
-        If limit IsNot Nothing AndAlso limit.Type <> JTokenType.Null Then result = result.Take(CInt(limit))
-        Return New JArray(result.ToList())
+        Dim Limit = Zapytanie.SelectToken("pagination.limit")
+        If Limit IsNot Nothing AndAlso Limit.Type <> JTokenType.Null Then Wynik = Wynik.Take(CInt(Limit))
+        Return New JArray(Wynik.ToList())
     End Function
 
-    Private Function Holds(c As Integer, op As String) As Boolean
-        Select Case op
+    Private Function Spelnia(c As Integer, Operator_Warunku As String) As Boolean
+        Select Case Operator_Warunku
             Case "<=" : Return c <= 0
             Case ">=" : Return c >= 0
             Case "<" : Return c < 0
             Case ">" : Return c > 0
             Case "=", "==" : Return c = 0
-            Case Else : Throw New ArgumentException("unknown operator: " & op)
+            Case Else : Throw New ArgumentException("unknown operator: " & Operator_Warunku)
         End Select
     End Function
 
-    Private Function Text(t As JToken) As String
+    Private Function Tekst(t As JToken) As String
         If t Is Nothing OrElse t.Type = JTokenType.Null Then Return ""
         If t.Type = JTokenType.String Then Return CStr(t)
         Return t.ToString(Formatting.None)
     End Function
 
     ' Compares as UTC dates when both are ISO dates, else as numbers, else as ordinal strings.
-    Private Function Compare(a As String, b As String) As Integer
-        Dim styles = DateTimeStyles.AssumeUniversal Or DateTimeStyles.AdjustToUniversal
-        Dim da, db As DateTimeOffset
-        Dim na, nb As Double
-        If IsIsoDate(a) AndAlso IsIsoDate(b) AndAlso
-           DateTimeOffset.TryParse(a, CultureInfo.InvariantCulture, styles, da) AndAlso
-           DateTimeOffset.TryParse(b, CultureInfo.InvariantCulture, styles, db) Then
-            Return da.CompareTo(db)
+    Private Function Porownaj(a As String, b As String) As Integer
+        Dim Style = DateTimeStyles.AssumeUniversal Or DateTimeStyles.AdjustToUniversal
+        Dim Data_A, Data_B As DateTimeOffset
+        Dim Liczba_A, Liczba_B As Double
+        If Czy_Data_ISO(a) AndAlso Czy_Data_ISO(b) AndAlso
+           DateTimeOffset.TryParse(a, CultureInfo.InvariantCulture, Style, Data_A) AndAlso
+           DateTimeOffset.TryParse(b, CultureInfo.InvariantCulture, Style, Data_B) Then
+            Return Data_A.CompareTo(Data_B)
         End If
-        If Double.TryParse(a, NumberStyles.Float, CultureInfo.InvariantCulture, na) AndAlso
-           Double.TryParse(b, NumberStyles.Float, CultureInfo.InvariantCulture, nb) Then
-            Return na.CompareTo(nb)
+        If Double.TryParse(a, NumberStyles.Float, CultureInfo.InvariantCulture, Liczba_A) AndAlso
+           Double.TryParse(b, NumberStyles.Float, CultureInfo.InvariantCulture, Liczba_B) Then
+            Return Liczba_A.CompareTo(Liczba_B)
         End If
         Return String.CompareOrdinal(a, b)
     End Function
 
-    Private Function IsIsoDate(s As String) As Boolean
+    Private Function Czy_Data_ISO(s As String) As Boolean
         Return s.Length >= 10 AndAlso Char.IsDigit(s(0)) AndAlso s(4) = "-"c AndAlso s(7) = "-"c
     End Function
 
-    Private Sub Reply(ctx As HttpListenerContext, status As Integer, body As JToken)
-        Dim bytes = Utf8.GetBytes(body.ToString(Formatting.None))
-        ctx.Response.StatusCode = status
-        ctx.Response.ContentType = "application/json; charset=utf-8"
-        ctx.Response.ContentLength64 = bytes.Length
-        ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
-        ctx.Response.OutputStream.Close()
+    Private Sub Odpowiedz(Kontekst As HttpListenerContext, Kod_Stanu As Integer, Cialo As JToken)
+        Dim Bajty = Kodowanie.GetBytes(Cialo.ToString(Formatting.None))
+        Kontekst.Response.StatusCode = Kod_Stanu
+        Kontekst.Response.ContentType = "application/json; charset=utf-8"
+        Kontekst.Response.ContentLength64 = Bajty.Length
+        Kontekst.Response.OutputStream.Write(Bajty, 0, Bajty.Length)
+        Kontekst.Response.OutputStream.Close()
     End Sub
 
 End Module
