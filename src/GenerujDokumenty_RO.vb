@@ -79,7 +79,7 @@ Module GenerujDokumenty_RO
     End Sub
 
     ''' <summary>
-    ''' Removes from _Dokumenty_HA every order whose NumerObcyDokumentu, trimmed, already
+    ''' Removes from _Dokumenty_HA every order whose NumerIDObcegoDokumentu, trimmed, already
     ''' appears as TrN_NumerObcy on a document of type 308 with the given symbol prefix. The
     ''' match counts only on documents that carry the Atr_Aplikacja attribute with a value
     ''' starting with the application name. The comparison is exact and case-sensitive after
@@ -127,7 +127,7 @@ Module GenerujDokumenty_RO
         ' The loop walks backwards so that RemoveAt does not shift the indexes of entries that
         ' have not been checked yet.
         For _Ktory_Dokument As Integer = _Dokumenty_HA.Dokumenty_HA.Count - 1 To 0 Step -1
-            If Istniejace_RO_TrN_NumerObcy.Contains((_Dokumenty_HA.Dokumenty_HA.Item(_Ktory_Dokument).NumerObcyDokumentu & "").Trim) Then
+            If Istniejace_RO_TrN_NumerObcy.Contains((_Dokumenty_HA.Dokumenty_HA.Item(_Ktory_Dokument).NumerIDObcegoDokumentu & "").Trim) Then
                 Ilosc_Usunietych = Ilosc_Usunietych + 1
                 Form_Status_Dodaj_Opis("     pomijam nr. zamówienia: " & (_Dokumenty_HA.Dokumenty_HA.Item(_Ktory_Dokument).NumerObcyDokumentu & "").Trim)
                 If Not IsNothing(Forma_Wolajaca) Then
@@ -191,19 +191,18 @@ Module GenerujDokumenty_RO
 
 
                 ' Consecutive records with the same NumerIDObcegoDokumentu are merged into one
-                ' Optima document. The header is built only when the ID changes, and every
-                ' record, including the first, then adds its lines to the current Faktura. The
+                ' Optima document. The header is built for the first record and whenever the
+                ' ID changes, and every record then adds its lines to the current Faktura. The
                 ' same ID appearing again later, after a different one, opens a second
                 ' document.
                 For Each Dokument As Dokument_HA_Class In _Dokumenty_HA.Dokumenty_HA
                     _Index = _Index + 1
 
-                    ' A change of ID first saves the previous group, then opens a new one. On
-                    ' the first record _Info_AdresyIdentyczne is still "", so nothing is
-                    ' saved. A record whose ID is empty compares equal to that initial "" and
-                    ' opens no header.
-                    If _Info_AdresyIdentyczne <> Dokument.NumerIDObcegoDokumentu Then
-                        If _Info_AdresyIdentyczne.Trim <> "" AndAlso
+                    ' A change of ID first saves the previous group, then opens a new one. The
+                    ' first record, whatever its ID, has no group before it to save and opens
+                    ' the first header.
+                    If _Index = 1 OrElse _Info_AdresyIdentyczne <> Dokument.NumerIDObcegoDokumentu Then
+                        If _Index > 1 AndAlso
                             Not IsNothing(JK_Module_Optima.JK_OPT_Sesja) _
                             And Koniec_Znaleziony_We_Wszystkich Then
                             Form_Status_Dodaj_Opis("Zapisuję dokument do bazy...")
@@ -293,6 +292,7 @@ Module GenerujDokumenty_RO
                                     Form_Status_Dodaj_Opis("#P     dodaję kontrahenta: " & Dokument.Platnik.Nip & " " & Dokument.Platnik.Nazwa1)
                                     TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Resources.Dodaj_Knt_24x24, "dodaję kontrahenta: " & Dokument.Platnik.Nip & vbNewLine & Dokument.Platnik.Nazwa1)
                                     Zalozony_Knt = JK_OPT_Dodaj_KNTQQQ(JK_Module_Optima.JK_OPT_Login, JK_Module_Optima.JK_OPT_Sesja, Dokument.Platnik, False, True)
+                                    If IsNothing(Zalozony_Knt) Then Zalozony_Knt = Kontrahenci.Item(" Knt_Kod = '" & Replace(Kod_Kontrahenta_Jednorazowego, "'", "''") & "' ")
                                     ' Export and the OSS flag are copied from the newly
                                     ' created contractor, so the VAT treatment follows what
                                     ' was stored for it.
@@ -315,7 +315,7 @@ Module GenerujDokumenty_RO
                                 ' the code. For example, a 26-character address keeps its
                                 ' first 20 characters.
                                 Dokument.Platnik.Kod = Mid(Dokument.Platnik.Adres.Email, 1, 20)
-                            ElseIf (Dokument.Odbiorca.Kod & "").Trim = "" And Dokument.Odbiorca.Adres.Email <> "" Then
+                            ElseIf (Dokument.Platnik.Kod & "").Trim = "" And Dokument.Odbiorca.Adres.Email <> "" Then
                                 Dokument.Platnik.Kod = Mid(Dokument.Odbiorca.Adres.Email, 1, 20)
                             End If
 
@@ -332,9 +332,9 @@ Module GenerujDokumenty_RO
                                 TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Resources.Dodaj_Knt_24x24, "dodaję kontrahenta: " & Dokument.Platnik.Nip & vbNewLine & Dokument.Platnik.Nazwa1)
                                 ' With True as the fourth argument, JK_OPT_Dodaj_KNTQQQ uses
                                 ' the payer's Kod as akronim and falls back to the full NIP.
-                                ' With False as the fifth argument, no fallback to the one-off
-                                ' contractor is attempted.
+                                ' When it creates no contractor, the one-off contractor is used.
                                 Zalozony_Knt = JK_OPT_Dodaj_KNTQQQ(JK_Module_Optima.JK_OPT_Login, JK_Module_Optima.JK_OPT_Sesja, Dokument.Platnik, True, False)
+                                If IsNothing(Zalozony_Knt) Then Zalozony_Knt = Kontrahenci.Item(" Knt_Kod = '" & Replace(Kod_Kontrahenta_Jednorazowego, "'", "''") & "' ")
                                 Faktura.Export = Zalozony_Knt.Export
                                 If Zalozony_Knt.Export = 10 Then Faktura.RozliczamPodatekWOSS = 1
 
@@ -526,7 +526,7 @@ Module GenerujDokumenty_RO
                 Next
                 ' The last group has no following ID change to trigger its save, so it is
                 ' saved here under the same conditions.
-                If _Info_AdresyIdentyczne.Trim <> "" AndAlso
+                If _Index > 0 AndAlso
                     Not IsNothing(JK_Module_Optima.JK_OPT_Sesja) AndAlso
                     Koniec_Znaleziony_We_Wszystkich = True Then
                     Form_Status_Dodaj_Opis("Zapisuję dokument do bazy...")
@@ -538,7 +538,7 @@ Module GenerujDokumenty_RO
 
                 Form_Status_Dodaj_Opis("Koniec importu.")
                 TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Resources.META_ZIELONA_32x32, "Koniec importu.")
-                Return True
+                Generuj_Dokumenty_RO1 = True
             Else
                 TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Resources.META_CZERWONA_32x32, "Koniec importu (z błędami).")
             End If

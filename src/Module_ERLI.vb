@@ -57,6 +57,7 @@ Module Module_ERLI
 
         '############# sprawdzenie danych sklepu ###################
         Dim _dane_sklepu As String = Get_Dane_Sklepu()
+        If _dane_sklepu = "" Then Exit Sub
         ' The shop JSON is wrapped in one Dane_Sklepu property so the converter gets a single root
         ' element to build the XML from.
         Dim _Dane_Sklepu_XML As Xml.XmlNode = Newtonsoft.Json.JsonConvert.DeserializeXmlNode("{""Dane_Sklepu"":" & _dane_sklepu & "}")
@@ -103,9 +104,9 @@ Module Module_ERLI
 
         Dim _dokumenty As String
 
-        ' A single search call with limit 50, sorted by id ascending. Orders in the range beyond
-        ' the first 50 are not returned by this call.
+        ' Pages of 50, sorted by id ascending: the search fetches every page in the range.
         _dokumenty = Get_orders_search(_data_od, _data_do, 50)
+        If _dokumenty = "" Then Exit Sub
         ' The response is a JSON array, so it is wrapped under a "root" property to give the
         ' converter an object.
         _dokumenty = "{ ""root"": " & _dokumenty & " } "
@@ -347,10 +348,11 @@ Module Module_ERLI
     End Function
 
     ''' <summary>
-    ''' POSTs a search for orders created between the two dates, both ends inclusive. Returns the
-    ''' raw JSON, or empty text after reporting the error.
+    ''' POSTs a search for orders created between the two dates, both ends inclusive, a page of
+    ''' _Ile_Dokumentow orders at a time, each page after the last id of the one before. Returns the
+    ''' raw JSON array of all pages, or empty text after reporting the error.
     ''' </summary>
-    Public Function Get_orders_search(data_od As Date, data_do As Date, _Ile_Dokumentow As Integer) As String
+    Public Function Get_orders_search(data_od As Date, data_do As Date, _Ile_Dokumentow As Integer, Optional _Po_Id As String = "") As String
         Try
             Dim myReq As HttpWebRequest = DirectCast(HttpWebRequest.Create(_Adres_API & "orders/_search"), HttpWebRequest)
             myReq.UserAgent = "SuperShop v8.8 (marketplace-plugin v1.2)"
@@ -368,7 +370,7 @@ Module Module_ERLI
             Dim data_od_txt As String = Format(data_od.ToUniversalTime, "yyyy-MM-ddTHH:mm:ss.fffZ")
             Dim data_do_txt As String = Format(data_do.ToUniversalTime, "yyyy-MM-ddTHH:mm:ss.fffZ")
 
-            Dim _request As String = "{""pagination"": {""sortField"": ""id"",""order"": ""ASC"",""limit"": " & _Ile_Dokumentow & "},""filter"": {""operator"": ""and"",""value"": [{""field"": ""created"",""operator"": ""<="",""value"": """ & data_do_txt & """},{""field"": ""created"",""operator"": "">="",""value"": """ & data_od_txt & """}]}}"
+            Dim _request As String = "{""pagination"": {""sortField"": ""id"",""order"": ""ASC"",""limit"": " & _Ile_Dokumentow & "},""filter"": {""operator"": ""and"",""value"": [{""field"": ""created"",""operator"": ""<="",""value"": """ & data_do_txt & """},{""field"": ""created"",""operator"": "">="",""value"": """ & data_od_txt & """}" & IIf(_Po_Id = "", "", ",{""field"": ""id"",""operator"": "">"",""value"": " & JsonConvert.ToString(_Po_Id) & "}") & "]}}"
 
             Dim _EncodedBody As Byte() = System.Text.Encoding.UTF8.GetBytes(_request)
             ' The length is the UTF-8 byte count, not the character count, and must be set before
@@ -386,7 +388,13 @@ Module Module_ERLI
 
                 oo()
 
-                Return _data
+                ' A full page may have more orders after it: they are appended from the next pages,
+                ' asked for once this response is closed.
+                sr.Close()
+                Dim _Strona As Linq.JArray = Linq.JArray.Parse(_data)
+                If _Strona.Count < _Ile_Dokumentow Then Return _data
+                _Strona.Merge(Linq.JArray.Parse(Get_orders_search(data_od, data_do, _Ile_Dokumentow, _Strona.Last()("id").ToString)))
+                Return _Strona.ToString
             End Using
         Catch ex As Exception
             _Bledy_Obsluga_Komunikatow_Catch("#CBłąd pobierania listy dokumentów", ex, _Tlo.Czerwone, _Ikona.Blad)

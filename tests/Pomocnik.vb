@@ -13,12 +13,13 @@ Module Pomocnik
     End Function
 
     ''' <summary>The stand-ins' address and key, and the settings that tests change, back at their values.</summary>
-    Sub Ustaw_Parametry(Optional Klucz As String = Nothing, Optional Tylko_Domyslna_Platnosc As String = "Tak", Optional Bufor As String = "Tak")
+    Sub Ustaw_Parametry(Optional Klucz As String = Nothing, Optional Tylko_Domyslna_Platnosc As String = "Tak", Optional Bufor As String = "Tak", Optional Zakladaj_Kontrahenta As String = "Nie")
         Okno()
         Rejestr_Zapisz("Adres API", Environment.GetEnvironmentVariable("ERLI_ADRES"))
         Rejestr_Zapisz("klucz API", If(Klucz, Environment.GetEnvironmentVariable("ERLI_KLUCZ")))
         Rejestr_Zapisz("Używaj tylko domyślnej formy płatności", Tylko_Domyslna_Platnosc)
         Rejestr_Zapisz("Czy zapisywać dokumenty do Bufora <Tak/Nie>", Bufor)
+        Rejestr_Zapisz("Zawsze zakladaj brakującego Knotrahenta", Zakladaj_Kontrahenta)
         If Form_Status_Okno IsNot Nothing Then Form_Status_Okno.RTB_Opis.Clear()
     End Sub
 

@@ -36,6 +36,25 @@ Public Class Testy_Generowania
         Okno().BT_Generuj.PerformClick()
         Assert.Contains("Pominięto 4 zamówienia.", Log)
         Assert.Equal(4, Zapytanie("SELECT COUNT(*) FROM cdn.TraNag").Rows(0)(0))
+
+        ' Orders of 2025 with no payer NIP: the first has no ID and a payer code, the second a number
+        ' other than its ID and nothing to find or create the payer by.
+        Ustaw_Parametry(Zakladaj_Kontrahenta:="Tak")
+        _Dokumenty_HA = New Dokumenty_HA_Class
+        For Each Id In {"", "E-2"}
+            Dim Dokument As New Dokument_HA_Class With {.NumerIDObcegoDokumentu = Id, .NumerObcyDokumentu = "Z" & Id,
+                .Data_Dokumentu = #1/5/2025#, .Data_Operacji = #1/5/2025#, .Data_Wystawienia = #1/5/2025#}
+            If Id = "" Then Dokument.Platnik.Kod = "ABC" : Dokument.Odbiorca.Adres.Email = "odbiorca@example.com"
+            Dokument.DodajPozycje(New Dokument_HA_Class.Pozycja_HA With {.KodTowaru = "KUBEK-01", .Ilosc = 1, .CenaT = 10, .CenaWWD = 10})
+            _Dokumenty_HA.AddNew(Dokument)
+        Next
+        Okno().BT_Generuj.PerformClick()
+        Assert.Equal({" ABC", "E-2 !NIEOKREŚLONY!"}, Zapytanie("SELECT TrN_NumerObcy, Knt_Kod FROM cdn.TraNag JOIN cdn.Kontrahenci" &
+                     " ON Knt_KntID = TrN_PodmiotID WHERE TrN_NumerString LIKE 'RO/%/2025' ORDER BY TrN_TrNID").Rows.Cast(Of DataRow).Select(Function(w) w(0) & " " & w(1)))
+        Ustaw_Parametry(Zakladaj_Kontrahenta:="Tak")
+        Okno().BT_Generuj.PerformClick()
+        Assert.Contains("Pominięto 1 zamówienia.", Log)
+        Ustaw_Parametry()
     End Sub
 
     <Fact>

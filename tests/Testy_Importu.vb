@@ -9,6 +9,9 @@ Public Class Testy_Importu
         Assert.Contains("dane sklepu: NIP: 5252248481 nazwa: Sklep Żółta Łódź Sp. z o.o.", Log)
         Assert.Contains("Wersja DEMO importuje dokumenty od: 2026-11-01 do: 2026-11-10", Log)
         Assert.Contains("Wczytano dane z API (dokumentów: 5).", Log)
+        ' A full page is followed by the next one, from the last id on.
+        Dim Wszystkie = Newtonsoft.Json.Linq.JArray.Parse(Get_orders_search(#11/1/2026#, #11/30/2026#, 2))
+        Assert.Equal({"1001", "1002", "1003", "1004", "1005", "1006", "1007"}, Wszystkie.Select(Function(z) CStr(z("id"))))
     End Sub
 
     <Fact>
@@ -76,7 +79,7 @@ Public Class Testy_Importu
         Okno().BT_Wczytaj.PerformClick()
         Assert.Contains("Błąd pobierania danych sklepu", Log)
         Assert.Contains("401", Log)
-        Assert.Contains("Błąd wczytywania zamówień!", Log)
+        Assert.DoesNotContain("Błąd wczytywania zamówień!", Log)
     End Sub
 
 End Class
