@@ -24,7 +24,7 @@ Public Class Form1
     End Sub
 
     Private Sub BT_Generuj_Click(sender As Object, e As EventArgs) Handles BT_Generuj.Click
-        Generuj_Dokumenty_RO1(CB_Firmy, Me)
+        Generuj_Dokumenty_RO(CB_Firmy, Me)
     End Sub
 
     Private Sub BT_Parametry_Click(sender As Object, e As EventArgs) Handles BT_Parametry.Click

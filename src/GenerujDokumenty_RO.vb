@@ -20,7 +20,7 @@ Module GenerujDokumenty_RO
     Public _Dokumenty_HA As Dokumenty_HA_Class
 
     ''' <summary>
-    ''' The texts registered here are the keys that Generuj_Dokumenty_RO1 reads back with
+    ''' The texts registered here are the keys that Generuj_Dokumenty_RO reads back with
     ''' Rejestr_Odczytaj. Each must stay identical character for character in both places, or
     ''' the read returns something other than the intended setting.
     ''' </summary>
@@ -143,8 +143,8 @@ Module GenerujDokumenty_RO
         My.Application.DoEvents()
     End Sub
 
-    Function Generuj_Dokumenty_RO1(_ComboBox_Bazy_Wielofirmowosc As ComboBox, Optional Forma_Wolajaca As Form_Pusta = Nothing) As Boolean
-        Generuj_Dokumenty_RO1 = False
+    Function Generuj_Dokumenty_RO(_ComboBox_Bazy_Wielofirmowosc As ComboBox, Optional Forma_Wolajaca As Form_Pusta = Nothing) As Boolean
+        Generuj_Dokumenty_RO = False
         Try
 
             If JK_Module_Optima.JK_CDN_Logowanie_OPT("KB;HA",
@@ -156,9 +156,9 @@ Module GenerujDokumenty_RO
                                                      False
                                                      ) Then
                 Dim _Index As Integer = 0
-                Dim _Info_AdresyIdentyczne As String = ""
+                Dim _Biezacy_NumerIDObcegoDokumentu As String = ""
 
-                Dim Koniec_Znaleziony_We_Wszystkich As Boolean = True
+                Dim Dodano_Wszystkie_Pozycje As Boolean = True
                 ' Every Tak/Nie option counts as enabled only when its trimmed, upper-cased
                 ' value is "TAK". Any other value, including an empty one, disables it.
                 Dim Czy_Bufor As Boolean = JK_Rejestry.Rejestr_Odczytaj("Czy zapisywać dokumenty do Bufora <Tak/Nie>").ToString().Trim.ToUpper = "TAK"
@@ -201,15 +201,15 @@ Module GenerujDokumenty_RO
                     ' A change of ID first saves the previous group, then opens a new one. The
                     ' first record, whatever its ID, has no group before it to save and opens
                     ' the first header.
-                    If _Index = 1 OrElse _Info_AdresyIdentyczne <> Dokument.NumerIDObcegoDokumentu Then
+                    If _Index = 1 OrElse _Biezacy_NumerIDObcegoDokumentu <> Dokument.NumerIDObcegoDokumentu Then
                         If _Index > 1 AndAlso
                             Not IsNothing(JK_Module_Optima.JK_OPT_Sesja) _
-                            And Koniec_Znaleziony_We_Wszystkich Then
+                            And Dodano_Wszystkie_Pozycje Then
                             Form_Status_Dodaj_Opis("Zapisuję dokument do bazy...")
                             TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Resources.Zapisz_do_Optimy_24x24, "Zapisuję dokument do bazy...")
                             My.Application.DoEvents()
                             ' Bufor is written only after all lines of the group were added,
-                            ' because JK_OPT_Dodaj_Pozycje_HAXX adds lines only while the
+                            ' because JK_OPT_Dodaj_Pozycje_HA adds lines only while the
                             ' document reports Bufor = 1. The value is 1 for the buffer and 0
                             ' for final saving.
                             Faktura.Bufor = IIf(Czy_Bufor, 1, 0)
@@ -224,10 +224,10 @@ Module GenerujDokumenty_RO
                         ' The flag is reset for every new group. Any line-adding failure in
                         ' the group sets it to False, and that group is then neither saved
                         ' here nor after the loop.
-                        Koniec_Znaleziony_We_Wszystkich = True
+                        Dodano_Wszystkie_Pozycje = True
                         JK_Redukuj_Pamiec()
 
-                        _Info_AdresyIdentyczne = Dokument.NumerIDObcegoDokumentu
+                        _Biezacy_NumerIDObcegoDokumentu = Dokument.NumerIDObcegoDokumentu
 
                         ' A fresh session is created for every group. The previous session is
                         ' replaced without Save, so a group whose lines failed is never
@@ -241,7 +241,7 @@ Module GenerujDokumenty_RO
                         Faktura.Rodzaj = 308000
                         Faktura.TypDokumentu = 308
 
-                        Faktura.NumerObcy = _Info_AdresyIdentyczne
+                        Faktura.NumerObcy = _Biezacy_NumerIDObcegoDokumentu
 
                         Faktura.DataSprzedazy = Dokument.Data_Operacji
                         Faktura.DataDok = Dokument.Data_Dokumentu
@@ -291,7 +291,7 @@ Module GenerujDokumenty_RO
                                     'brak kontrahenta - zakładam.
                                     Form_Status_Dodaj_Opis("#P     dodaję kontrahenta: " & Dokument.Platnik.Nip & " " & Dokument.Platnik.Nazwa1)
                                     TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Resources.Dodaj_Knt_24x24, "dodaję kontrahenta: " & Dokument.Platnik.Nip & vbNewLine & Dokument.Platnik.Nazwa1)
-                                    Zalozony_Knt = JK_OPT_Dodaj_KNTQQQ(JK_Module_Optima.JK_OPT_Login, JK_Module_Optima.JK_OPT_Sesja, Dokument.Platnik, False, True)
+                                    Zalozony_Knt = JK_OPT_Dodaj_KNT(JK_Module_Optima.JK_OPT_Login, JK_Module_Optima.JK_OPT_Sesja, Dokument.Platnik, False, True)
                                     If IsNothing(Zalozony_Knt) Then Zalozony_Knt = Kontrahenci.Item(" Knt_Kod = '" & Replace(Kod_Kontrahenta_Jednorazowego, "'", "''") & "' ")
                                     ' Export and the OSS flag are copied from the newly
                                     ' created contractor, so the VAT treatment follows what
@@ -330,10 +330,10 @@ Module GenerujDokumenty_RO
                                 'brak kontrahenta - zakładam.
                                 Form_Status_Dodaj_Opis("#P     dodaję kontrahenta: " & Dokument.Platnik.Nip & " " & Dokument.Platnik.Nazwa1)
                                 TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Resources.Dodaj_Knt_24x24, "dodaję kontrahenta: " & Dokument.Platnik.Nip & vbNewLine & Dokument.Platnik.Nazwa1)
-                                ' With True as the fourth argument, JK_OPT_Dodaj_KNTQQQ uses
+                                ' With True as the fourth argument, JK_OPT_Dodaj_KNT uses
                                 ' the payer's Kod as akronim and falls back to the full NIP.
                                 ' When it creates no contractor, the one-off contractor is used.
-                                Zalozony_Knt = JK_OPT_Dodaj_KNTQQQ(JK_Module_Optima.JK_OPT_Login, JK_Module_Optima.JK_OPT_Sesja, Dokument.Platnik, True, False)
+                                Zalozony_Knt = JK_OPT_Dodaj_KNT(JK_Module_Optima.JK_OPT_Login, JK_Module_Optima.JK_OPT_Sesja, Dokument.Platnik, True, False)
                                 If IsNothing(Zalozony_Knt) Then Zalozony_Knt = Kontrahenci.Item(" Knt_Kod = '" & Replace(Kod_Kontrahenta_Jednorazowego, "'", "''") & "' ")
                                 Faktura.Export = Zalozony_Knt.Export
                                 If Zalozony_Knt.Export = 10 Then Faktura.RozliczamPodatekWOSS = 1
@@ -510,14 +510,14 @@ Module GenerujDokumenty_RO
 
                     ' A False result marks the whole current group as not to be saved.
                     Dim _Dodano_Pozycje_do_HA As Boolean
-                    _Dodano_Pozycje_do_HA = JK_OPT_Dodaj_Pozycje_HAXX(JK_Module_Optima.JK_OPT_Sesja,
+                    _Dodano_Pozycje_do_HA = JK_OPT_Dodaj_Pozycje_HA(JK_Module_Optima.JK_OPT_Sesja,
                                                                       Faktura,
                                                                       Dokument.Pozycje.ToArray,
                                                                       Forma_Wolajaca:=Form1,
                                                                       Dzielic_Atrybuty_wg_dlugosci:=Dopuszczac_Atrybuty_Dlugie_Lub_Ich_Wiele_Pozycji
                                                                      )
                     If _Dodano_Pozycje_do_HA = False Then
-                        Koniec_Znaleziony_We_Wszystkich = False
+                        Dodano_Wszystkie_Pozycje = False
                     End If
                     Dim Czy_Sa_pozycje_Zamowienia_W_Optima As Boolean
                     Czy_Sa_pozycje_Zamowienia_W_Optima = (Dokument.Pozycje.Count = Faktura.Elementy.Count)
@@ -528,7 +528,7 @@ Module GenerujDokumenty_RO
                 ' saved here under the same conditions.
                 If _Index > 0 AndAlso
                     Not IsNothing(JK_Module_Optima.JK_OPT_Sesja) AndAlso
-                    Koniec_Znaleziony_We_Wszystkich = True Then
+                    Dodano_Wszystkie_Pozycje = True Then
                     Form_Status_Dodaj_Opis("Zapisuję dokument do bazy...")
                     Faktura.Bufor = IIf(Czy_Bufor, 1, 0)
                     Zapis_Sesji()
@@ -538,7 +538,7 @@ Module GenerujDokumenty_RO
 
                 Form_Status_Dodaj_Opis("Koniec importu.")
                 TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Resources.META_ZIELONA_32x32, "Koniec importu.")
-                Generuj_Dokumenty_RO1 = True
+                Generuj_Dokumenty_RO = True
             Else
                 TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Resources.META_CZERWONA_32x32, "Koniec importu (z błędami).")
             End If
@@ -559,7 +559,7 @@ Module GenerujDokumenty_RO
     ''' cannot be found it stops, leaves the lines added so far on the document, and returns
     ''' False.
     ''' </summary>
-    Function JK_OPT_Dodaj_Pozycje_HAXX(ByRef _JK_OPT_Sesja As Object,
+    Function JK_OPT_Dodaj_Pozycje_HA(ByRef _JK_OPT_Sesja As Object,
                                    ByRef _dokumentHA As Object,
                                    _Pozycje As Dokument_HA_Class.Pozycja_HA(),
                                    Optional Forma_Wolajaca As Form_Pusta = Nothing,
@@ -569,7 +569,7 @@ Module GenerujDokumenty_RO
         JK_Stop("JK_OPT_Dodaj_Pozycje_HA")
         Dim Ikona_Default As Image = My.Resources.Resources.STOPY_16x16
 
-        Dim Czy_Jakikolwiek_Blad As Boolean = False
+        Dim Czy_Znaleziono_Towar As Boolean = False
         Dim JK_OPT_TOWARY = _JK_OPT_Sesja.CreateObject("CDN.Towary")
         Dim JK_OPT_Towar
 
@@ -584,9 +584,9 @@ Module GenerujDokumenty_RO
                 For Each _Pozycja As Dokument_HA_Class.Pozycja_HA In _Pozycje
                     Form_Status_Dodaj_Opis_Debug("#S     szukam towar: " & _Pozycja.KodTowaru)
                     TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Resources.ICO_Szukaj_Formatka_16x16x32bit, "szukam towar: " & _Pozycja.KodTowaru)
-                    ' Despite its name, this flag is True for success. It is set for each line
-                    ' and cleared only when the product lookup fails.
-                    Czy_Jakikolwiek_Blad = True
+                    ' The flag is set for each line and cleared only when the product lookup
+                    ' fails.
+                    Czy_Znaleziono_Towar = True
                     JK_OPT_Towar = Nothing
 
                     ' The product is looked up by code, then by TwrID, then by EAN. Each step
@@ -602,12 +602,12 @@ Module GenerujDokumenty_RO
                             Catch ex_EAN As Exception
                                 Form_Status_Dodaj_Opis("#C     nie znalazłem towaru: " & _Pozycja.KodTowaru & IIf(Not IsNothing(_Pozycja.EAN) AndAlso _Pozycja.EAN.Trim() <> "", " (" & _Pozycja.EAN & ")", "") & " ; Przerywam import dokumentu!")
                                 TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Resources.Uwaga_24x24, "Nie znalazłem towaru: " & _Pozycja.KodTowaru & vbCrLf & "Przerywam import dokumentu!")
-                                Czy_Jakikolwiek_Blad = False
+                                Czy_Znaleziono_Towar = False
                                 Exit For
                             End Try
                         End Try
                     End Try
-                    If Czy_Jakikolwiek_Blad = True Then
+                    If Czy_Znaleziono_Towar = True Then
                         'Dodawaj pozycje
                         TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Resources.STOPY_16x16, "dodaję pozycję dokumentu...")
                         _PozycjaHA = _pozycjeHA.AddNew()
@@ -729,16 +729,16 @@ Module GenerujDokumenty_RO
 
                     End If
                 Next
-                JK_OPT_Dodaj_Pozycje_HAXX = Czy_Jakikolwiek_Blad 'Jak Optima ma pozycje to tu też coś trzeba, aby wyświetlało Yes or No
+                JK_OPT_Dodaj_Pozycje_HA = Czy_Znaleziono_Towar 'Jak Optima ma pozycje to tu też coś trzeba, aby wyświetlało Yes or No
             Else
                 Form_Status_Dodaj_Opis("#CDokument NIE jest w BUFORZE!")
                 TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Resources.Uwaga_24x24, "Dokument NIE jest w BUFORZE!", True)
-                JK_OPT_Dodaj_Pozycje_HAXX = False
+                JK_OPT_Dodaj_Pozycje_HA = False
             End If
         Catch ex As Exception
             _Bledy_Obsluga_Komunikatow_Catch("#CBłąd (JK_OPT_Dodaj_Pozycje_HA)", ex)
             TSL_Status_Ustaw_IkoneTekst(Forma_Wolajaca, My.Resources.Resources.Uwaga_24x24, "Błąd (JK_OPT_Dodaj_Pozycje_HA)" & vbCrLf & ex.Message, True)
-            JK_OPT_Dodaj_Pozycje_HAXX = False
+            JK_OPT_Dodaj_Pozycje_HA = False
         End Try
 
     End Function
@@ -748,13 +748,13 @@ Module GenerujDokumenty_RO
     ''' returns the contractor re-read through the caller's session, or Nothing when creation
     ''' fails or when both NIP and Kod are empty.
     ''' </summary>
-    Function JK_OPT_Dodaj_KNTQQQ(ByRef _JK_OPT_Login As Object,
+    Function JK_OPT_Dodaj_KNT(ByRef _JK_OPT_Login As Object,
                                ByRef _JK_OPT_Sesja As Object,
                                ByRef _Podmiot As Podmiot,
                                Jako_Akronim_Uzyj_PodmiotKod As Boolean,
                                Optional Czy_Po_Bledzie_Uzyc_Nieokreslonego As Boolean = True
                                 ) As Object
-        JK_OPT_Dodaj_KNTQQQ = Nothing
+        JK_OPT_Dodaj_KNT = Nothing
         JK_Stop("JK_OPT_Dodaj_KNT")
 
 
@@ -908,7 +908,7 @@ Module GenerujDokumenty_RO
                 ' The contractor is read again by ID through the caller's session. This makes
                 ' the returned object belong to that session rather than to the one used for
                 ' saving here.
-                JK_OPT_Dodaj_KNTQQQ = _JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_KntID = " & JK_OPT_Podmiot_KNT.id & " ")
+                JK_OPT_Dodaj_KNT = _JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_KntID = " & JK_OPT_Podmiot_KNT.id & " ")
             Catch ex As Exception
                 Form_Status_Dodaj_Opis_Debug("#PBłąd dodawania kontrahenta => " & ex.Message)
                 If Czy_Po_Bledzie_Uzyc_Nieokreslonego Then

@@ -1,4 +1,4 @@
-''' <summary>The job "Generuj dokumenty RO": Importuj_Dane, then Generuj_Dokumenty_RO1 into the company DEMO.</summary>
+''' <summary>The job "Generuj dokumenty RO": Importuj_Dane, then Generuj_Dokumenty_RO into the company DEMO.</summary>
 Public Class Testy_Generowania
 
     <Fact>
@@ -64,7 +64,7 @@ Public Class Testy_Generowania
         Dim Firmy As New ComboBox
         Firmy.Items.Add("BRAK")
         Firmy.SelectedIndex = 0
-        Assert.False(Generuj_Dokumenty_RO1(Firmy, Okno()))
+        Assert.False(Generuj_Dokumenty_RO(Firmy, Okno()))
         Assert.Contains("Błąd logowania do Optimy (firma: BRAK)!", Log)
     End Sub
 
