@@ -369,12 +369,12 @@ Module GenerujDokumenty_RO
                         Dim _Transport_Kraj As String = ""
 
                         'gdy NIP-Kraj jest pusty i jednocześnie kraj Przeznaczenia wysyłki jest inny niż Polska, to: 
-                        If (Dokument.Platnik.Nip_Kraj & "").ToString.Trim = "" _
-                                And (Dokument.Platnik.Adres.Kraj & "").ToString.Trim <> "" _
-                                And (Dokument.Platnik.Adres.Kraj & "").ToString.Trim.ToUpper <> "POLSKA" _
-                                And (Dokument.Platnik.Adres.Kraj & "").ToString.Trim.ToUpper <> "PL" _
+                        If (Dokument.Platnik.Nip_Kraj & "").Trim = "" _
+                                And (Dokument.Platnik.Adres.Kraj & "").Trim <> "" _
+                                And (Dokument.Platnik.Adres.Kraj & "").Trim.ToUpper <> "POLSKA" _
+                                And (Dokument.Platnik.Adres.Kraj & "").Trim.ToUpper <> "PL" _
                         Then
-                            If (Dokument.Platnik.Adres.Kraj & "").ToString.Trim.Length > 2 Then
+                            If (Dokument.Platnik.Adres.Kraj & "").Trim.Length > 2 Then
                                 Dokument.Platnik.Nip_Kraj = JK_NIP.JK_Oddaj_Kraj_UE_ISO(Dokument.Platnik.Adres.Kraj.Trim.ToUpper)
                             Else
                                 Dokument.Platnik.Nip_Kraj = JK_NIP.JK_Oddaj_Kraj_UE_ISO(JK_NIP.JK_Oddaj_Kraj_UE_Nazwa(Dokument.Platnik.Adres.Kraj.Trim.ToUpper))
@@ -509,18 +509,14 @@ Module GenerujDokumenty_RO
                     End If
 
                     ' A False result marks the whole current group as not to be saved.
-                    Dim _Dodano_Pozycje_do_HA As Boolean
-                    _Dodano_Pozycje_do_HA = JK_OPT_Dodaj_Pozycje_HA(JK_Module_Optima.JK_OPT_Sesja,
-                                                                      Faktura,
-                                                                      Dokument.Pozycje.ToArray,
-                                                                      Forma_Wolajaca:=Form1,
-                                                                      Dzielic_Atrybuty_wg_dlugosci:=Dopuszczac_Atrybuty_Dlugie_Lub_Ich_Wiele_Pozycji
-                                                                     )
-                    If _Dodano_Pozycje_do_HA = False Then
+                    If Not JK_OPT_Dodaj_Pozycje_HA(JK_Module_Optima.JK_OPT_Sesja,
+                                                   Faktura,
+                                                   Dokument.Pozycje.ToArray,
+                                                   Forma_Wolajaca:=Form1,
+                                                   Dzielic_Atrybuty_wg_dlugosci:=Dopuszczac_Atrybuty_Dlugie_Lub_Ich_Wiele_Pozycji
+                                                  ) Then
                         Dodano_Wszystkie_Pozycje = False
                     End If
-                    Dim Czy_Sa_pozycje_Zamowienia_W_Optima As Boolean
-                    Czy_Sa_pozycje_Zamowienia_W_Optima = (Dokument.Pozycje.Count = Faktura.Elementy.Count)
 
                     oo()
                 Next
@@ -795,22 +791,21 @@ Module GenerujDokumenty_RO
             Try
                 Dim JK_OPT_SESJA = _JK_OPT_Login.CreateSession
                 Dim JK_OPT_Kontrahenci = JK_OPT_SESJA.CreateObject("CDN.Kontrahenci")
-                Dim JK_OPT_Podmiot_KNT As Object = Type.GetType("CDNHeal.Kontrahent")
-                JK_OPT_Podmiot_KNT = JK_OPT_Kontrahenci.AddNew()
+                Dim JK_OPT_Podmiot_KNT As Object = JK_OPT_Kontrahenci.AddNew()
 
-                JK_OPT_Podmiot_KNT.Nazwa1 = If(_Podmiot.Nazwa1, "").ToString().Trim()
-                JK_OPT_Podmiot_KNT.Nazwa2 = If(_Podmiot.Nazwa2, "").ToString().Trim()
-                JK_OPT_Podmiot_KNT.Nazwa3 = If(_Podmiot.Nazwa3, "").ToString().Trim()
+                JK_OPT_Podmiot_KNT.Nazwa1 = If(_Podmiot.Nazwa1, "").Trim()
+                JK_OPT_Podmiot_KNT.Nazwa2 = If(_Podmiot.Nazwa2, "").Trim()
+                JK_OPT_Podmiot_KNT.Nazwa3 = If(_Podmiot.Nazwa3, "").Trim()
                 If Not IsNothing(_Podmiot.Adres) Then
-                    JK_OPT_Podmiot_KNT.Adres.Ulica = If(_Podmiot.Adres.Ulica, "").ToString().Trim()
-                    JK_OPT_Podmiot_KNT.Adres.NrDomu = If(_Podmiot.Adres.NrDomu, "").ToString().Trim()
-                    JK_OPT_Podmiot_KNT.Adres.NrLokalu = If(_Podmiot.Adres.NrLokalu, "").ToString().Trim()
-                    JK_OPT_Podmiot_KNT.Adres.KodPocztowyZKreska = If(_Podmiot.Adres.KodPocztowy, "").ToString().Trim()
-                    JK_OPT_Podmiot_KNT.Adres.Miasto = If(_Podmiot.Adres.Miasto, "").ToString().Trim()
-                    JK_OPT_Podmiot_KNT.Adres.Kraj = If(_Podmiot.Adres.Kraj, "").ToString().Trim()
-                    JK_OPT_Podmiot_KNT.Adres.Dodatkowe = If(_Podmiot.Adres.AdresDodatkowy, "").ToString().Trim()
-                    JK_OPT_Podmiot_KNT.Telefon = If(_Podmiot.Adres.Telefon, "").ToString().Trim()
-                    JK_OPT_Podmiot_KNT.Email = If(_Podmiot.Adres.Email, "").ToString().Trim()
+                    JK_OPT_Podmiot_KNT.Adres.Ulica = If(_Podmiot.Adres.Ulica, "").Trim()
+                    JK_OPT_Podmiot_KNT.Adres.NrDomu = If(_Podmiot.Adres.NrDomu, "").Trim()
+                    JK_OPT_Podmiot_KNT.Adres.NrLokalu = If(_Podmiot.Adres.NrLokalu, "").Trim()
+                    JK_OPT_Podmiot_KNT.Adres.KodPocztowyZKreska = If(_Podmiot.Adres.KodPocztowy, "").Trim()
+                    JK_OPT_Podmiot_KNT.Adres.Miasto = If(_Podmiot.Adres.Miasto, "").Trim()
+                    JK_OPT_Podmiot_KNT.Adres.Kraj = If(_Podmiot.Adres.Kraj, "").Trim()
+                    JK_OPT_Podmiot_KNT.Adres.Dodatkowe = If(_Podmiot.Adres.AdresDodatkowy, "").Trim()
+                    JK_OPT_Podmiot_KNT.Telefon = If(_Podmiot.Adres.Telefon, "").Trim()
+                    JK_OPT_Podmiot_KNT.Email = If(_Podmiot.Adres.Email, "").Trim()
                 End If
 
                 JK_OPT_Podmiot_KNT.Export = JK_Module_Optima.Ustal_Eksport(_Podmiot)
@@ -829,7 +824,7 @@ Module GenerujDokumenty_RO
                     Else
                         Form_Status_Dodaj_Opis("#PBłędny NIP (" & _Podmiot.Nip_Kraj.Trim & _Podmiot.Nip.Trim & ") - pomijam go i dopisuję do nazwy kontrhenta.")
                         Form_StatusTree_Opis_AddNew(_TN_Status.Błąd, "Błędny NIP (" & _Podmiot.Nip_Kraj.Trim & _Podmiot.Nip.Trim & ") - pomijam go i dopisuję do nazwy kontrhenta.", _TN_Poziom.P4, -1, _TN_Image.SA_Obj_Uwaga_16)
-                        JK_OPT_Podmiot_KNT.Nazwa3 = JK_OPT_Podmiot_KNT.Nazwa3 & " NIP:" & (_Podmiot.Nip_Kraj & _Podmiot.Nip).ToString().Trim()
+                        JK_OPT_Podmiot_KNT.Nazwa3 = JK_OPT_Podmiot_KNT.Nazwa3 & " NIP:" & (_Podmiot.Nip_Kraj & _Podmiot.Nip).Trim()
                     End If
                 End If
 
@@ -845,7 +840,7 @@ Module GenerujDokumenty_RO
                 ' full NIP. When both are missing, only an error is logged, and the akronim
                 ' keeps whatever Optima assigned.
                 If Jako_Akronim_Uzyj_PodmiotKod Then
-                    If If(_Podmiot.Kod, "").ToString.Trim <> "" Then
+                    If If(_Podmiot.Kod, "").Trim <> "" Then
                         JK_OPT_Podmiot_KNT.Akronim = _Podmiot.Kod
                     ElseIf _Podmiot.Nip.Trim <> "" Then
                         JK_OPT_Podmiot_KNT.Akronim = _Podmiot.Nip_Pelny.Trim

@@ -154,7 +154,7 @@ Module Module_ERLI
                         _Dokument_HA.Platnik.Adres.Kraj_ISO = _item.SelectSingleNode(".//invoiceAddress//country").InnerText
                         ' An empty country code defaults to PL before the country name is looked
                         ' up.
-                        If (_Dokument_HA.Platnik.Adres.Kraj_ISO & "").ToString.Trim = "" Then _Dokument_HA.Platnik.Adres.Kraj_ISO = "PL"
+                        If (_Dokument_HA.Platnik.Adres.Kraj_ISO & "").Trim = "" Then _Dokument_HA.Platnik.Adres.Kraj_ISO = "PL"
                         _Dokument_HA.Platnik.Adres.Kraj = JK_Oddaj_Kraj_UE_ISO(_Dokument_HA.Platnik.Adres.Kraj_ISO)
 
                         Dim _Nazwa_pl As String = ""
@@ -191,7 +191,7 @@ Module Module_ERLI
                 _Dokument_HA.Odbiorca.Adres.Miasto = _item.SelectSingleNode(".//deliveryAddress//city").InnerText
                 _Dokument_HA.Odbiorca.Adres.Kraj_ISO = _item.SelectSingleNode(".//deliveryAddress//country").InnerText
                 ' An empty country code defaults to PL, as for the invoice address.
-                If (_Dokument_HA.Odbiorca.Adres.Kraj_ISO & "").ToString.Trim = "" Then _Dokument_HA.Odbiorca.Adres.Kraj_ISO = "PL"
+                If (_Dokument_HA.Odbiorca.Adres.Kraj_ISO & "").Trim = "" Then _Dokument_HA.Odbiorca.Adres.Kraj_ISO = "PL"
                 _Dokument_HA.Odbiorca.Adres.Kraj = JK_Oddaj_Kraj_UE_ISO(_Dokument_HA.Odbiorca.Adres.Kraj_ISO)
 
                 _Dokument_HA.Odbiorca.Adres.Telefon = _item.SelectSingleNode(".//deliveryAddress//phone").InnerText
@@ -331,7 +331,6 @@ Module Module_ERLI
             ' These are process-wide ServicePointManager settings, so they also apply to every
             ' later request.
             ServicePointManager.Expect100Continue = True
-            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
             Using Client As New WebClientExtended
