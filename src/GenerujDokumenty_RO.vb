@@ -362,7 +362,6 @@ Module GenerujDokumenty_RO
                             Faktura.PodAdres.Miasto = If(Dokument.Platnik.Adres.Miasto, "")
                             Faktura.PodAdres.KodPocztowy = If(Dokument.Platnik.Adres.KodPocztowy, "")
                             Faktura.PodAdres.Ulica = If(Dokument.Platnik.Adres.Ulica, "")
-                            Faktura.PodAdres.Miasto = If(Dokument.Platnik.Adres.Miasto, "")
                         End If
 
                         'nagłówek - PODMIOT NABYWCY
@@ -433,7 +432,6 @@ Module GenerujDokumenty_RO
                             Faktura.OdbAdres.Miasto = If(Dokument.Odbiorca.Adres.Miasto, "")
                             Faktura.OdbAdres.KodPocztowy = If(Dokument.Odbiorca.Adres.KodPocztowy, "")
                             Faktura.OdbAdres.Ulica = If(Dokument.Odbiorca.Adres.Ulica, "")
-                            Faktura.OdbAdres.Miasto = If(Dokument.Odbiorca.Adres.Miasto, "")
 
                             Faktura.OdbNipE = If(Dokument.Odbiorca.Nip, "")
 
